@@ -11,6 +11,11 @@ Public Class TelmeNia
 #Region "VARIABLES"
     ' url zum check script
     Const url As String = "http://www.belbeno.com/updatecheck.php"
+
+    ''' <summary>
+    ''' True when the last checkVersion or checkVersionBoolean found a newer version, else False
+    ''' </summary>
+    Public Property LastCheckPositive As Boolean
 #End Region
 
 #Region "PRIVATE"
@@ -122,6 +127,7 @@ Public Class TelmeNia
         ' <identifier>*<version>
 
         Dim lines As String = webDownload(buildURL(Program, Version))
+        LastCheckPositive = Not (lines = Nothing OrElse lines = "0")
 
         If lines = Nothing Then
             Return "Connection Error, please check your online status"
@@ -149,6 +155,7 @@ Public Class TelmeNia
         ' <identifier>*<version>
 
         Dim lines As String = webDownload(buildURL(Program, Version))
+        LastCheckPositive = Not (lines = Nothing OrElse lines = "0")
 
         If lines = Nothing OrElse lines = "0" Then
             Return Nothing
