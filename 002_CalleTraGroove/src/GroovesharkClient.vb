@@ -382,6 +382,7 @@ Public Class GroovesharkClient
         Dim req As New userGetSongsInLibrary.userGetSongsInLibraryResultsRequest(Me)
         req.Parameter = New userGetSongsInLibrary.userGetSongsInLibraryResultsParams
         req.Parameter.userID = UserId
+        req.Parameter.page = page
 
         If req.AllowedMobile = False And IsMobileShark Then Throw New Exception("UserLibarySong not supported in mobile mode")
 
@@ -497,6 +498,7 @@ Public Class GroovesharkClient
 
         req.Parameter.songIDsArtistIDs.Add(AddSong)
         req.Parameter.songQueueID = myQueueID
+        req.MakeRequest()
 
         Dim res = GetStreamKey(SongId)
 
@@ -822,7 +824,7 @@ Public Class GroovesharkClient
     End Function
 
     Public Function UpdateGrooveFix(Optional ByVal PathPrefix As String = "") As Boolean
-        Dim su As New TelmeNia
+        Dim su As New TelmeNia.TelmeNia
 
         Dim result As String = su.checkVersion("groovefix", "BelbeNo's GrooveFix.xml", JSQueue.GrooveFixVersion)
         If su.LastCheckPositive Then

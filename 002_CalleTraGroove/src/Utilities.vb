@@ -10,11 +10,12 @@ Public Module Utilities
     ''' gets the path to the app with a trailing slash
     ''' </summary>
     Public Function GetAppPath() As String
-        ' CodeBase is a URI, so GetDirectoryName leaves a "file:\" prefix in front of the
-        ' local path. The next line strips those six characters. A path without the prefix is
-        ' returned as it is.
+        ' CodeBase is a URI, so GetDirectoryName leaves a "file:\" prefix (Windows) or a "file:"
+        ' prefix before the leading "/" (Mono) in front of the local path. The next lines strip
+        ' it. A path without the prefix is returned as it is.
         Dim path As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
         If path.StartsWith("file:\") Then path = path.Substring(6)
+        If path.StartsWith("file:/") Then path = path.Substring(5)
         Return path
     End Function
 
