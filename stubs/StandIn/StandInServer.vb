@@ -17,7 +17,7 @@ Public Class StandInServer
     Private ReadOnly myBlocked As Boolean
 
     Private Sub New(ByVal port As Integer, ByVal blocked As Boolean)
-        Dim folder = Path.GetDirectoryName(GetType(StandInServer).Assembly.Location)
+        Dim folder = Path.GetDirectoryName(New Uri(GetType(StandInServer).Assembly.CodeBase).LocalPath)
         myCertificate = New X509Certificate2(Path.Combine(folder, "grooveshark.pfx"), "")
         myService = New MusicService(folder)
         myBlocked = blocked
