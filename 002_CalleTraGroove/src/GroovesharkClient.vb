@@ -580,7 +580,7 @@ Public Class GroovesharkClient
         req.Parameter.songID = SongId
         req.Parameter.country = myCountry
 
-        If req.AllowedMobile = False And IsMobileShark Then Throw New Exception("GetSongsByAlbum not supported in mobile mode")
+        If req.AllowedMobile = False And IsMobileShark Then Throw New Exception("GetSongOnGrooveshark not supported in mobile mode")
 
         Return ret & req.MakeRequest.result.Token
     End Function
