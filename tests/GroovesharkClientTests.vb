@@ -48,6 +48,14 @@ Public Class GroovesharkClientTests
     End Sub
 
     <Fact>
+    Public Sub GzipAnswersAreUnpacked()
+        Dim gzip As New GroovesharkClient(ConnectJustInTime:=True, Proxy:=standIn.Proxy) With {.UseGZip = True}
+        gzip.CheckConnect()
+        Assert.Equal("55", gzip.Country.ID)
+        Assert.Equal({101, 103, 100, 102, 104}, Ids(gzip.PopularSongs().result.Songs))
+    End Sub
+
+    <Fact>
     Public Sub BlockedStartFallsBackToMobileUnlessDisallowed()
         Dim blocked = StandInServer.Start(blocked:=True)
         Try
