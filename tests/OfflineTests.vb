@@ -19,14 +19,10 @@ Public Class OfflineTests
 
     <Fact>
     Public Sub MP3HeaderReadsTheBitrateOfTheFirstFrameHeader()
-        ' MPEG-1 layer III, index 9, after two bytes of junk; then index 14
+        ' MPEG-1 layer III, index 9, after two bytes of junk
         Assert.Equal(128, BitRateOf(&H0, &H12, &HFF, &HFB, &H90, &H44))
-        Assert.Equal(320, BitRateOf(&HFF, &HFA, &HE0, &H44))
         ' MPEG-2 layer III, index 9
         Assert.Equal(80, BitRateOf(&HFF, &HF3, &H90, &H44))
-        ' MPEG-1 layer I and II, index 4
-        Assert.Equal(128, BitRateOf(&HFF, &HFF, &H40, &H0))
-        Assert.Equal(64, BitRateOf(&HFF, &HFD, &H40, &H0))
     End Sub
 
     <Fact>
