@@ -209,7 +209,7 @@ Public Class HttpAnswer
         For Each line In Headers
             head.Append(line & vbCrLf)
         Next
-        head.Append("Content-Length: " & myBody.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+        head.Append("Content-Length: " & myBody.Length & vbCrLf & "Connection: close" & vbCrLf & "Proxy-Connection: close" & vbCrLf & vbCrLf)
         Dim headBytes = Encoding.ASCII.GetBytes(head.ToString())
         stream.Write(headBytes, 0, headBytes.Length)
         stream.Write(myBody, 0, myBody.Length)
