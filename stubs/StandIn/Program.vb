@@ -3,7 +3,8 @@
 Module Program
     ''' <summary>
     ''' StandIn.exe PORT [blocked]: serves as an HTTP proxy on 127.0.0.1:PORT until Enter is
-    ''' pressed or the input ends; with blocked, grooveshark.com answers with the GEMA page.
+    ''' pressed (for good when it runs without input); with blocked, grooveshark.com answers
+    ''' with the GEMA page.
     ''' </summary>
     Sub Main(ByVal args As String())
         Dim server = StandInServer.Start(CInt(args(0)), args.Length > 1 AndAlso args(1) = "blocked")
