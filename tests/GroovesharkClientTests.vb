@@ -23,6 +23,17 @@ Public Class GroovesharkClientTests
         Return New SearchArtist.SearchArtistResult With {.SongID = songID, .ArtistID = artistID, .AlbumID = albumID, .IsVerified = verified}
     End Function
 
+    ''' <summary>
+    ''' Reads the audio to its end and closes it; the count of bytes read.
+    ''' </summary>
+    Private Shared Function ReadToEnd(ByVal audio As Music.GroovesharkAudioStream) As Long
+        Using bytes As New MemoryStream
+            audio.Stream.CopyTo(bytes)
+            audio.Stream.Close()
+            Return bytes.Length
+        End Using
+    End Function
+
     Private Function QueuedAndPlayed(ByVal songID As Integer) As Boolean
         Dim key = client.GetStreamKey(songID)
         Dim req As New markSongQueueSongPlayed.Request(client)
@@ -146,10 +157,7 @@ Public Class GroovesharkClientTests
     <Fact>
     Public Sub MusicStreamQueuesTheSongAndRemovesItWhenTheStreamFails()
         Dim audio = client.GetMusicStream(100, 1)
-        Dim bytes As New MemoryStream
-        audio.Stream.CopyTo(bytes)
-        audio.Stream.Close()
-        Assert.Equal(audio.Length, bytes.Length)
+        Assert.Equal(audio.Length, ReadToEnd(audio))
         Assert.True(QueuedAndPlayed(100))
 
         Dim ex = Assert.Throws(Of WebException)(Function() client.GetMusicStream(104, 3)) ' no file
@@ -161,11 +169,7 @@ Public Class GroovesharkClientTests
     <Fact>
     Public Sub BitrateAndFileSizeOfASong()
         Assert.Equal(320, client.GetSongBitrate(102, 2))
-        Dim audio = client.GetMusicStream(102, 2)
-        Dim bytes As New MemoryStream
-        audio.Stream.CopyTo(bytes)
-        audio.Stream.Close()
-        Assert.Equal(bytes.Length, client.GetSongFileSize(102, 2))
+        Assert.Equal(ReadToEnd(client.GetMusicStream(102, 2)), client.GetSongFileSize(102, 2))
     End Sub
 
     <Fact>
