@@ -20,11 +20,7 @@ Public Class TelmeNiaTests
         Assert.Contains("2.3.0.0", newer)
         Assert.True(updates.LastCheckPositive)
 
-        Dim closed As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        closed.Start()
-        Dim port = CType(closed.LocalEndpoint, IPEndPoint).Port
-        closed.Stop()
-        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & port)
+        WebRequest.DefaultWebProxy = StandInFixture.ClosedProxy()
         Assert.Equal("Connection Error, please check your online status", updates.checkVersion("calletra", "CalleTra", "1.0"))
         Assert.False(updates.LastCheckPositive)
     End Sub
@@ -41,15 +37,18 @@ Public Class TelmeNiaTests
     Public Sub GetAllListsEveryVersionAndGetAllWithLinksTheLinks()
         Assert.Equal("groovefix*1.0.0.0" & vbLf & "calletra*2.3.0.0", updates.getAll())
         Dim withLinks = updates.getAllWithLinks()
-        Assert.StartsWith("groovefix*1.0.0.0*http://updates.example/grooveshark/xml/GrooveFix.xml" & vbLf & "calletra*2.3.0.0*", withLinks)
+        Assert.StartsWith("groovefix*1.0.0.0*https://updates.example/grooveshark/xml/GrooveFix.xml" & vbLf & "calletra*2.3.0.0*", withLinks)
         Assert.EndsWith("available @belbeno.com", withLinks)
     End Sub
 
     <Fact>
-    Public Sub DownloadAndUpdateReplacesTheLocalFile()
+    Public Sub DownloadAndUpdateReplacesTheLocalFileOverHttpsOnly()
         Dim local = Path.GetTempFileName()
         File.WriteAllText(local, New String("x"c, 5000))
-        updates.DownloadAndUpdate("http://updates.example/grooveshark/xml/GrooveFix.xml", local)
+        Assert.Throws(Of ArgumentException)(Sub() updates.DownloadAndUpdate("http://updates.example/grooveshark/xml/GrooveFix.xml", local))
+        Assert.Equal(New String("x"c, 5000), File.ReadAllText(local))
+
+        updates.DownloadAndUpdate("https://updates.example/grooveshark/xml/GrooveFix.xml", local)
         Dim root = XDocument.Load(local).Root
         Assert.Equal("1.0.0.0", root.@version)
         Assert.Equal("jsqueue", root.<jsqueue>.@client)

@@ -37,21 +37,15 @@ Public Class TelmeNia
             'add the http method!
             webRequest.Method = "GET"
 
-            'Request response:
-            Dim response As WebResponse = webRequest.GetResponse
-            ' Open data stream:
-            Dim webStream As Stream = response.GetResponseStream
-            ' Create reader of data stream
-            Dim reader As StreamReader = New StreamReader(webStream, enc)
-
-
-            Dim output As String = reader.ReadToEnd
-
-            webStream.Close()
-            reader.Close()
-            response.Close()
-
-            Return output
+            'Request response, closed with its stream and reader also when the read fails:
+            Using response As WebResponse = webRequest.GetResponse
+                ' Open data stream:
+                Dim webStream As Stream = response.GetResponseStream
+                ' Create reader of data stream
+                Using reader As StreamReader = New StreamReader(webStream, enc)
+                    Return reader.ReadToEnd
+                End Using
+            End Using
 
         Catch ex As Exception
             Return Nothing
@@ -80,24 +74,31 @@ Public Class TelmeNia
 #End Region
 
 #Region "OPEN"
+    ''' <summary>
+    ''' Replaces LocalFile with the download of Url, which must be https: plain http lets anyone on the way change the file
+    ''' </summary>
     Public Sub DownloadAndUpdate(ByVal Url As String, ByVal LocalFile As String)
-
+        If New Uri(Url).Scheme <> Uri.UriSchemeHttps Then Throw New ArgumentException("Updates are downloaded over https only", "Url")
 
         ' Create a request for the URL.        
         Dim webRequest As WebRequest = WebRequest.Create(Url)
         'add the http method!
         webRequest.Method = "GET"
 
+        ' The whole download is read before the local file is truncated, so a failed one leaves it as it was
+        Dim downloaded As New MemoryStream
         'Request response:
-        Dim response As WebResponse = webRequest.GetResponse
+        Using response As WebResponse = webRequest.GetResponse
 
-        ' Open data stream:
-        Dim webStream As Stream = response.GetResponseStream
+            ' Open data stream:
+            Dim webStream As Stream = response.GetResponseStream
+            ReadWriteStream(webStream, downloaded)
+        End Using
 
         ' Open the local file
-        Dim Local As New FileStream(LocalFile, FileMode.Truncate)
-
-        ReadWriteStream(webStream, Local)
+        Using Local As New FileStream(LocalFile, FileMode.Truncate)
+            ReadWriteStream(New MemoryStream(downloaded.ToArray()), Local)
+        End Using
 
     End Sub
 #End Region
@@ -110,7 +111,7 @@ Public Class TelmeNia
     ''' <param name="Version">program version</param>
     ''' <returns>complete url</returns>
     Private Function buildURL(ByVal Program As String, ByVal Version As String) As String
-        Return "http://www.belbeno.com/updatecheck.php?p=" & Program & "&v=" & Version
+        Return "http://www.belbeno.com/updatecheck.php?p=" & WebUtility.UrlEncode(Program) & "&v=" & WebUtility.UrlEncode(Version)
     End Function
 
     ''' <summary>
@@ -178,7 +179,7 @@ Public Class TelmeNia
 
         Dim data As String = webDownload("http://www.belbeno.com/updatecheck.php?a=all")
 
-        If data = Nothing Then
+        If data Is Nothing Then
             Return "Connection Error, please check your online status"
         Else
             Return data
@@ -194,7 +195,7 @@ Public Class TelmeNia
         ' connect to website and get all versions in the form
         ' <identifier>*<version>
         Dim data As String = webDownload("http://www.belbeno.com/updatecheck.php?a=all&o=links")
-        If data = Nothing Then
+        If data Is Nothing Then
             Return "Connection Error, please check your online status"
         Else
             Return data & vbNewLine & vbNewLine & "available @belbeno.com"

@@ -831,7 +831,7 @@ Public Class GroovesharkClient
             Utilities.log.logDebug("UpdateGrooveFix()", "Update found, ask.")
             If MsgBox("There seems to be a small GrooveFix.xml update, do you want to install this update?", MsgBoxStyle.YesNo, "GrooveFix.xml Update") = MsgBoxResult.Yes Then
                 Utilities.log.logDebug("UpdateGrooveFix()", "Start download")
-                su.DownloadAndUpdate("http://updates.example/grooveshark/xml/GrooveFix.xml", PathPrefix & "GrooveFix.xml")
+                su.DownloadAndUpdate("https://updates.example/grooveshark/xml/GrooveFix.xml", PathPrefix & "GrooveFix.xml")
                 MsgBox("GrooveFix.xml has been updated", MsgBoxStyle.OkOnly, "GrooveFix.xml Update")
                 Utilities.log.logDebug("UpdateGrooveFix()", "Download successfully")
             Else
