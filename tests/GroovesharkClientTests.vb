@@ -59,6 +59,17 @@ Public Class GroovesharkClientTests
     End Sub
 
     <Fact>
+    Public Sub AFailedConnectLetsTheNextConnectThrough()
+        Dim proxy = StandInFixture.ClosedProxy()
+        Dim later As New GroovesharkClient(ConnectJustInTime:=True, Proxy:=proxy)
+        Assert.Throws(Of WebException)(Sub() later.CheckConnect())
+
+        proxy.Address = standIn.Proxy.Address
+        later.CheckConnect()
+        Assert.True(later.isConnected)
+    End Sub
+
+    <Fact>
     Public Sub GzipAnswersAreUnpacked()
         Dim gzip As New GroovesharkClient(ConnectJustInTime:=True, Proxy:=standIn.Proxy) With {.UseGZip = True}
         gzip.CheckConnect()
@@ -167,8 +178,19 @@ Public Class GroovesharkClientTests
     End Sub
 
     <Fact>
+    Public Sub RemoveSongsFromQueueRemovesOnlyTheEntriesAsked()
+        client.GetMusicStream(100, 1).Stream.Close() ' queued as entry 1
+        Dim remove As New removeSongsFromQueue.Request(client)
+        remove.Parameter = New removeSongsFromQueue.Params With {.songQueueID = client.QueueID}
+        remove.Parameter.songQueueSongIDs.Add(2)
+        Assert.True(remove.MakeRequest().result)
+        Assert.True(QueuedAndPlayed(100))
+    End Sub
+
+    <Fact>
     Public Sub BitrateAndFileSizeOfASong()
         Assert.Equal(320, client.GetSongBitrate(102, 2))
+        Assert.Equal(0, client.GetSongBitrate(102, 2, MaxDownloadBytes:=0)) ' nothing is read past the limit
         Assert.Equal(ReadToEnd(client.GetMusicStream(102, 2)), client.GetSongFileSize(102, 2))
     End Sub
 

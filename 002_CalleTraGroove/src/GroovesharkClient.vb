@@ -12,6 +12,7 @@ Public Class GroovesharkClient
     Private myCommunicationToken As String
     Private mySecretKey As String
     Private myInConnect As Boolean = False
+    Private ReadOnly myConnectLock As New Object
     Private myIsConnected As Boolean = False
     Private myProxy As IWebProxy
     Private myTimeOut As Integer = 20000
@@ -197,21 +198,28 @@ Public Class GroovesharkClient
     ''' <remarks></remarks>
     Private Sub Connect()
         Dim loopCount = 0
-        While myInConnect
-            Threading.Thread.Sleep(100)
-            loopCount += 1
-            If (loopCount * 100) > TimeOut Then Throw New Exception("Connection Problem: Waited to long...")
-        End While
-        If myIsConnected Then Exit Sub
-        myInConnect = True
+        SyncLock myConnectLock
+            While myInConnect
+                Threading.Thread.Sleep(100)
+                loopCount += 1
+                If (loopCount * 100) > TimeOut Then Throw New Exception("Connection Problem: Waited to long...")
+            End While
+            If myIsConnected Then Exit Sub
+            myInConnect = True
+        End SyncLock
         Utilities.log.logDebug("Api Connect", "Begin")
 
-        myUserId = System.Guid.NewGuid().ToString("D").ToUpper
-        mySessionId = GetGroovesharkSessionId()
-        mySecretKey = HashHelper.GetMD5Hash(mySessionId)
-        If myCountry Is Nothing Then myCountry = New GroovesharkCountry
+        Try
+            myUserId = System.Guid.NewGuid().ToString("D").ToUpper
+            mySessionId = GetGroovesharkSessionId()
+            mySecretKey = HashHelper.GetMD5Hash(mySessionId)
+            If myCountry Is Nothing Then myCountry = New GroovesharkCountry
 
-        myCommunicationToken = GetCommunicationToken()
+            myCommunicationToken = GetCommunicationToken()
+        Catch
+            myInConnect = False
+            Throw
+        End Try
 
 
         Try
@@ -537,7 +545,7 @@ Public Class GroovesharkClient
 
         Dim MemoryStream As New MemoryStream
 
-        Do Until audioStream.Length = Math.Min(TotalReadal, MaxDownloadBytes)
+        Do Until TotalReadal >= MaxDownloadBytes OrElse TotalReadal = audioStream.Length
             'Read Stream
             Dim read As Integer
             read = audioStream.Stream.Read(buffer, 0, buffer.Length)
@@ -550,7 +558,8 @@ Public Class GroovesharkClient
                 Return head.intBitRate
             End If
         Loop
-
+        MemoryStream.Close()
+        audioStream.Stream.Close()
 
         'Now we couldn't calculate the Bitrate
         Return 0
@@ -671,6 +680,7 @@ Public Class GroovesharkClient
                 Throw New System.Exception("Session id should be 32 bytes.")
             End If
         Else
+            response.Close()
             Utilities.log.logWarning("Api GetGroovesharkSessionId", "Trying to load session over the api.")
             Try
                 newSessionId = GetSessionIdFromApi()
@@ -727,7 +737,7 @@ Public Class GroovesharkClient
                 Dim strLookForCountry = """country"":{"
                 Dim intLookForCountry = hackString.IndexOf(strLookForCountry) + strLookForCountry.Length - 1
 
-                If intLookForCountry > 0 Then
+                If hackString.Contains(strLookForCountry) Then
                     Dim serializer As New Newtonsoft.Json.JsonSerializer
                     Dim countryData = hackString.Substring(intLookForCountry, hackString.Substring(intLookForCountry).IndexOf("}") + 1)
                     Utilities.log.logDebug("Api GetGroovesharkSessionId", "countryData: " & countryData)

@@ -81,8 +81,9 @@ Public Class albumGetSongs
             Set(value As MyResult)
                 m_result = value
                 ' This runs whenever the property is assigned, including by Json.NET during
-                ' deserialization, so every song comes back with SongName copied from Name. The
-                ' value must hold a songs list.
+                ' deserialization, so every song comes back with SongName copied from Name. A
+                ' result without a songs list is stored as it is.
+                If m_result Is Nothing OrElse m_result.songs Is Nothing Then Exit Property
                 For Each song In result.songs
                     song.SongName = song.Name
                 Next
@@ -128,6 +129,7 @@ Public Class artistGetSongs
                 m_result = value
                 ' Same copy as albumGetSongs: SongName is filled from Name so callers can read
                 ' either field.
+                If m_result Is Nothing OrElse m_result.songs Is Nothing Then Exit Property
                 For Each song In result.songs
                     song.SongName = song.Name
                 Next
@@ -214,6 +216,7 @@ Public Class getFavorites
                 m_result = value
                 ' Copies Name into SongName for each favourite, matching the album and artist song
                 ' lists.
+                If m_result Is Nothing Then Exit Property
                 For Each song In result
                     song.SongName = song.Name
                 Next
@@ -454,6 +457,7 @@ Public Class SearchArtistFix
                 ' This search returns songs one level deeper, under result.result.Songs. The copy
                 ' also runs the other way from the album, artist and favourite lists: Name is
                 ' filled from SongName.
+                If m_result Is Nothing OrElse m_result.result Is Nothing OrElse m_result.result.Songs Is Nothing Then Exit Property
                 For Each song In result.result.Songs
                     song.Name = song.SongName
                 Next

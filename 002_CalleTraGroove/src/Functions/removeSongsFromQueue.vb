@@ -6,10 +6,9 @@ Namespace Functions
             ''' </summary>
             Public userRemoved As Boolean = True
             ''' <summary>
-            ''' The list starts holding 1. Callers that Add IDs instead of replacing the list also
-            ''' send 1.
+            ''' The list starts empty: only the IDs that the caller adds are sent.
             ''' </summary>
-            Public songQueueSongIDs As New List(Of Integer)({1})
+            Public songQueueSongIDs As New List(Of Integer)
             Public songQueueID As String
 
         End Class

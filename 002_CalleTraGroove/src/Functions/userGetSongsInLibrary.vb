@@ -66,8 +66,8 @@ Namespace Functions
 
                     Dim Song As SearchArtist.SearchArtistResult
 
-                    ' Copies Name into SongName for every song. If result or its Songs is Nothing,
-                    ' this loop throws.
+                    ' Copies Name into SongName for every song. A result without Songs is stored as it is.
+                    If _result Is Nothing OrElse _result.Songs Is Nothing Then Exit Property
                     For Each Song In _result.Songs
                         Song.SongName = Song.Name
                     Next
