@@ -457,13 +457,13 @@ Public Class GroovesharkClient
 
             Dim res = req.MakeRequest
 
-            Dim o = res.result
+            Dim streamKeyResult = res.result
 
             'check if we got a valid key
-            If o.streamKey Is Nothing Or o.streamKey = "" Then Throw New Exception("Invalid Stream Key")
+            If streamKeyResult.streamKey Is Nothing Or streamKeyResult.streamKey = "" Then Throw New Exception("Invalid Stream Key")
 
             'return valid result
-            Return o
+            Return streamKeyResult
         Catch ex As Exception
             Utilities.log.logDebug("Api GetMusicStream", "Begin fetching streamkey(With GetStreamKeysFromSongIDs) for " & SongId)
 
@@ -535,7 +535,7 @@ Public Class GroovesharkClient
     End Function
 
     Public Function GetSongBitrate(ByVal SongId As Integer, ByVal ArtistID As Integer, Optional ByVal MaxDownloadBytes As Integer = 256) As Integer
-        Dim TotalReadal As Integer = 0
+        Dim TotalRead As Integer = 0
         Dim buffer(63) As Byte
         Dim head As Mp3Header.MP3Header
         Dim audioStream As Music.GroovesharkAudioStream
@@ -545,12 +545,12 @@ Public Class GroovesharkClient
 
         Dim MemoryStream As New MemoryStream
 
-        Do Until TotalReadal >= MaxDownloadBytes OrElse TotalReadal = audioStream.Length
+        Do Until TotalRead >= MaxDownloadBytes OrElse TotalRead = audioStream.Length
             'Read Stream
             Dim read As Integer
             read = audioStream.Stream.Read(buffer, 0, buffer.Length)
             MemoryStream.Write(buffer, 0, read)
-            TotalReadal += read
+            TotalRead += read
             head.ReadMP3Information(MemoryStream)
             If head.intBitRate > 0 Then
                 MemoryStream.Close()

@@ -121,20 +121,20 @@ Public Class GroovesharkCountry
     End Sub
 
     Public Sub FixNumbers()
-        Me.CC3 = ConvertToNumber(Me.CC3)
-        Me.DMA = ConvertToNumber(Me.DMA)
-        Me.CC2 = ConvertToNumber(Me.CC2)
-        Me.ID = ConvertToNumber(Me.ID)
-        Me.CC1 = ConvertToNumber(Me.CC1)
-        Me.CC4 = ConvertToNumber(Me.CC4)
-        Me.IPR = ConvertToNumber(Me.IPR)
+        Me.CC3 = ConvertToString(Me.CC3)
+        Me.DMA = ConvertToString(Me.DMA)
+        Me.CC2 = ConvertToString(Me.CC2)
+        Me.ID = ConvertToString(Me.ID)
+        Me.CC1 = ConvertToString(Me.CC1)
+        Me.CC4 = ConvertToString(Me.CC4)
+        Me.IPR = ConvertToString(Me.IPR)
     End Sub
 
     ''' <summary>
     ''' Concatenating with "" turns any value into its string form and Nothing into "", so every
     ''' field ends up a String, not a number.
     ''' </summary>
-    Private Function ConvertToNumber(Number As Object)
-        Return Number & ""
+    Private Function ConvertToString(value As Object)
+        Return value & ""
     End Function
 End Class

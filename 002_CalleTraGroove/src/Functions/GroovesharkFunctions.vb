@@ -289,9 +289,9 @@ Public Class GetMusicStream
     ''' stay Nothing and only result is set.
     ''' </summary>
     Public Overrides Function MakeRequest() As GetMusicStream.GetMusicStreamResponse
-        Dim myVar As New GetMusicStreamResponse
-        myVar.result = CreateAudioStream()
-        Return myVar
+        Dim response As New GetMusicStreamResponse
+        response.result = CreateAudioStream()
+        Return response
     End Function
 
     Protected Overrides Sub SetHttpHeaders()
