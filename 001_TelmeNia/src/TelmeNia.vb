@@ -111,7 +111,7 @@ Public Class TelmeNia
     ''' <param name="Version">program version</param>
     ''' <returns>complete url</returns>
     Private Function buildURL(ByVal Program As String, ByVal Version As String) As String
-        Return "http://www.belbeno.com/updatecheck.php?p=" & WebUtility.UrlEncode(Program) & "&v=" & WebUtility.UrlEncode(Version)
+        Return url & "?p=" & WebUtility.UrlEncode(Program) & "&v=" & WebUtility.UrlEncode(Version)
     End Function
 
     ''' <summary>
@@ -177,7 +177,7 @@ Public Class TelmeNia
         ' connect to website and get all versions in the form
         ' <identifier>*<version>
 
-        Dim data As String = webDownload("http://www.belbeno.com/updatecheck.php?a=all")
+        Dim data As String = webDownload(url & "?a=all")
 
         If data Is Nothing Then
             Return "Connection Error, please check your online status"
@@ -194,7 +194,7 @@ Public Class TelmeNia
     Public Function getAllWithLinks() As String
         ' connect to website and get all versions in the form
         ' <identifier>*<version>
-        Dim data As String = webDownload("http://www.belbeno.com/updatecheck.php?a=all&o=links")
+        Dim data As String = webDownload(url & "?a=all&o=links")
         If data Is Nothing Then
             Return "Connection Error, please check your online status"
         Else

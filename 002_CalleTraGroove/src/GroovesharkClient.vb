@@ -475,10 +475,9 @@ Public Class GroovesharkClient
             req.Parameter.country = myCountry
 
             Dim res = req.MakeRequest()
-            Dim LocalResult = res.result(SongId)
 
             'return valueated result, if correct else let the timeout value be thrown
-            Return LocalResult
+            Return res.result(SongId)
 
         End Try
 

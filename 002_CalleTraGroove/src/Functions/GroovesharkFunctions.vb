@@ -281,8 +281,7 @@ Public Class GetMusicStream
         ' GetResponse sends the POST and returns the open HTTP response. The audio stream wraps it
         ' along with the ip, server ID, key and song id, so the body is read as audio and never
         ' parsed as JSON.
-        Dim myVar As New GroovesharkAudioStream(CreateResponse(myWebRequest.GetResponse), GroovesharkClient, ip, streamServerId, streamKey, id)
-        Return myVar
+        Return New GroovesharkAudioStream(CreateResponse(myWebRequest.GetResponse), GroovesharkClient, ip, streamServerId, streamKey, id)
     End Function
     ''' <summary>
     ''' Overridden because stream.php answers with audio, not a JSON envelope. Here header and fault
