@@ -1,6 +1,6 @@
 Namespace Functions
     ''' <summary>
-    ''' Params is the request parameter type and markSongDownloadedExResponse the reply type.
+    ''' markSongDownloadedExParams is the request parameter type and markSongDownloadedExResponse the reply type.
     ''' </summary>
     Public Class markSongDownloadedEx
         Public Class markSongDownloadedExParams
